@@ -1,0 +1,17 @@
+using System;
+
+namespace SkillSystem
+{
+	public class Player : Mobile
+	{
+		public override Boolean IsPlayer()
+		{
+			return true;
+		}
+
+		public Player()
+			: base()
+		{
+		}
+	}
+}
