@@ -2,6 +2,10 @@ Imports System.Windows
 Imports SkillSystem
 
 Public Class MainWindow
+    Private PlayerNames As New ObservableCollection(Of PlayerName)
+    Private Players As New ObservableCollection(Of Player)
+    Private WithEvents ServerTimer As New DispatcherTimer
+    Private Randomizer As New Random
 
     Private Sub MenuItem_Exit__Click(sender As Object, e As RoutedEventArgs) Handles MenuItem_Exit.Click
         Close()
@@ -20,10 +24,25 @@ Public Class MainWindow
         LoadSkills()
     End Sub
 
+    Private Sub MenuItem_LoadNames__Click(sender As Object, e As RoutedEventArgs) Handles MenuItem_LoadNames.Click
+        LoadNames()
+    End Sub
+
+    Private Sub Button_File__Click(sender As Object, e As RoutedEventArgs) Handles Button_SkillsFile.Click, Button_NamesFile.Click
+        ' Only picks the path of the box beside the button; loading stays with the menu.
+        Dim FileBox As TextBox = IIf(sender Is Button_SkillsFile, TextBox_SkillsFile, TextBox_NamesFile)
+        Dim Dialog As New Microsoft.Win32.OpenFileDialog With {.FileName = FileBox.Text}
+        If Dialog.ShowDialog() Then FileBox.Text = Dialog.FileName
+    End Sub
+
     Private Sub Slider_Server__ValueChanged(sender As Object, e As RoutedEventArgs) Handles Slider_EmulationSpeed.ValueChanged, Slider_TickDuration.ValueChanged
         ' ValueChanged can fire while the XAML is still loading, before the label declared below
         ' the sliders exists.
-        If Not Label_ServerSpeedDetail Is Nothing Then Label_ServerSpeedDetail.Content = GetServerSpeedDetailString()
+        If Not Label_ServerSpeedDetail Is Nothing Then
+            Label_ServerSpeedDetail.Content = GetServerSpeedDetailString()
+            ' One tick of that duration, at that many emulated seconds to a real one.
+            ServerTimer.Interval = TimeSpan.FromMilliseconds(Slider_TickDuration.Value / Slider_EmulationSpeed.Value)
+        End If
     End Sub
 
     Private Sub MainWindow__Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
@@ -31,6 +50,8 @@ Public Class MainWindow
         Slider_Server__ValueChanged(Nothing, Nothing)
         LoadSkills()
         LoadNames()
+        ListView_Players.ItemsSource = Players
+        ServerTimer.Start()
     End Sub
 #End Region
 
@@ -42,6 +63,44 @@ Public Class MainWindow
         Return "The server runs " & IIf(Slider_TickDuration.Value = 250, "at normal speed", "laggy") & ", 1 tick equals " & _
              CInt(Slider_TickDuration.Value) & "ms, and 1 real second equals " & Slider_EmulationSpeed.Value & " emulated second" & IIf(Slider_EmulationSpeed.Value <> 1, "s", "")
     End Function
+
+    Private Sub ServerTimer__Tick(sender As Object, e As EventArgs) Handles ServerTimer.Tick
+        ServerLoop_TickCount += 1
+        ' PlayerNames only grows, so player i bears name i.
+        For i As Integer = Players.Count To PlayerNames.Count - 1
+            Players.Add(New Player With {.Name = PlayerNames(i).Name})
+        Next
+        For Each PlayerItem As Player In Players
+            Dim SkillNumber As Integer = Randomizer.Next(Skills.Count)
+            If Skills.IsSkillEnabled(SkillNumber) AndAlso Skills.GetSkillObject(SkillNumber).CanUse Then
+                Dim OldBase As Integer = PlayerItem.GetBaseSkill(SkillNumber)
+                PlayerItem.TestSkill(SkillNumber, 0, 0)
+                If PlayerItem.GetBaseSkill(SkillNumber) <> OldBase Then ListBox_Activity.Items.Insert(0, "Tick " & ServerLoop_TickCount & ": " & _
+                    PlayerItem.Name & " " & Skills.GetSkillObject(SkillNumber).Name & " " & OldBase & " -> " & PlayerItem.GetBaseSkill(SkillNumber))
+            End If
+        Next
+    End Sub
+
+    Private Sub TextBox_Test__TextChanged(sender As Object, e As RoutedEventArgs) Handles TextBox_TestStr.TextChanged, TextBox_TestDex.TextChanged, TextBox_TestInt.TextChanged, TextBox_TestBaseSkill.TextChanged
+        ' Non-numeric stats and bases give 0, as in LoadSkills.
+        Dim TestMobile As New Mobile
+        Dim Base As Integer
+        Short.TryParse(TextBox_TestStr.Text, TestMobile.Str)
+        Short.TryParse(TextBox_TestDex.Text, TestMobile.Dex)
+        Short.TryParse(TextBox_TestInt.Text, TestMobile.Int)
+        Integer.TryParse(TextBox_TestBaseSkill.Text, Base)
+        Dim DisplayedTotal As Integer = 0
+        For n As Integer = 0 To ListView_TestSkills.Items.Count - 1
+            Dim Skill As SkillTest = ListView_TestSkills.Items(n)
+            Skill.Base = Base
+            TestMobile.SetSkillLevel(n, Base)
+            DisplayedTotal += TestMobile.GetSkillLevelReal(n, 0)
+        Next
+        Label_StatTotal.Content = "Stat total: " & (CInt(TestMobile.Str) + TestMobile.Dex + TestMobile.Int)
+        Label_BaseTotal.Content = "Base total: " & CLng(Base) * ListView_TestSkills.Items.Count
+        Label_DisplayedTotal.Content = "Displayed total: " & DisplayedTotal
+        ListView_TestSkills.Items.Refresh()
+    End Sub
 #End Region
 
 #Region "File loading"

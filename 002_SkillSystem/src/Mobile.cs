@@ -125,19 +125,19 @@ namespace SkillSystem
 
 		public Int32 GetMaxHP()
 		{
-			return CurHP;
+			return MaxHP;
 		}
 
 
 		public Int32 GetMaxFatigue()
 		{
-			return CurFatigue;
+			return MaxFatigue;
 		}
 
 
 		public Int32 GetMaxMana()
 		{
-			return CurMana;
+			return MaxMana;
 		}
 
 
@@ -147,7 +147,7 @@ namespace SkillSystem
 			MaxHP = NewMaxHP;
 			if (MaxHP < 0) { MaxHP = 0; }
 			if (PreviousMaxHPValue != MaxHP) { QueueStatAttrPacket(0); }
-			return CurHP;
+			return MaxHP;
 		}
 
 
@@ -157,7 +157,7 @@ namespace SkillSystem
 			MaxMana = NewMaxMana;
 			if (MaxMana < 0) { MaxMana = 0; }
 			if (PreviousMaxManaValue != MaxMana) { QueueStatAttrPacket(1); }
-			return CurMana;
+			return MaxMana;
 		}
 
 
@@ -167,7 +167,7 @@ namespace SkillSystem
 			MaxFatigue = NewMaxFatigue;
 			if (MaxFatigue < 0) { MaxFatigue = 0; }
 			if (PreviousMaxFatigueValue != MaxFatigue) { QueueStatAttrPacket(2); }
-			return CurFatigue;
+			return MaxFatigue;
 		}
 
 
@@ -617,7 +617,7 @@ namespace SkillSystem
 					TaskPercentages[SkillNumber] = 0;
 				} else {
 					Int32 ChanceModifierOfSomeKind = (Int32)(TimeDiff / 15d * 100d);
-					if (ChanceModifierOfSomeKind <= TaskPercentages[SkillNumber]) {
+					if (ChanceModifierOfSomeKind >= TaskPercentages[SkillNumber]) {
 						TaskPercentages[SkillNumber] = 0;
 					} else {
 						TaskPercentages[SkillNumber] = (Byte)(TaskPercentages[SkillNumber] - ChanceModifierOfSomeKind);
@@ -646,6 +646,21 @@ namespace SkillSystem
 			if (IsUsingSkill) {
 				GainStatBySkill(SkillNumber, GainFactor / 2, 1);
 				HandleWatchingSkill(SkillNumber, GainFactor);
+			}
+		}
+
+
+		// Str, Dex and Int in turn may rise while their total is below the stat curve.
+		private void GainStatBySkill(sbyte SkillNumber, Int32 AttrMod, Int32 MaximumStatGain)
+		{
+			Skill SkillObject = Global.Skills.GetSkillObject(SkillNumber);
+			Int32[] StatOfSkill = { SkillObject.Strength, SkillObject.Dexterity, SkillObject.Intelligence };
+			Int32[] StatReqOfSkill = { SkillObject.StrReq, SkillObject.DexReq, SkillObject.IntReq };
+			for (Int32 StatIndex = 0; StatIndex < 3 && Str + Dex + Int < Global.StatCurve; StatIndex++) {
+				Int32 Chance = CalculateSomething(MaximumStatGain, StatOfSkill[StatIndex], StatReqOfSkill[StatIndex], AttrMod, GetRealStat(StatIndex));
+				if (Chance > Random(1000)) {
+					ModifyRealStat(StatIndex, (Int16)MaximumStatGain);
+				}
 			}
 		}
 
