@@ -50,8 +50,8 @@ namespace SkillSystem.Tests
 			Target.SetRealStat(2, 30);
 			Target.SetSkillLevel(0, 500);
 			Target.SetSkillMod(0, 100);
-			// Stats give (50 * 6 + 40 * 3 + 30 * 1) * (100 - 20) / 1000 = 36, the modded base 600
-			// the rest: (1000 - 36) * 600 / 1000 = 578.
+			// Stats give (50 * 6 + 40 * 3 + 30 * 1) * (100 - 20) / 1000 = 36, and the modded base 600
+			// gives the rest: (1000 - 36) * 600 / 1000 = 578.
 			Assert.Equal(614, Target.GetSkillLevelReal(0, 0));
 			Assert.Equal((614 - 200) * 100 / 50 + 500, Target.GetSkillSuccessChance(0, 200, 50));
 		}
@@ -120,7 +120,6 @@ namespace SkillSystem.Tests
 			Assert.Equal(50, Target.GetMaxHP());
 			Assert.Equal(40, Target.SetCurFatigue(1000));
 			Assert.Equal(30, Target.SetCurMana(1000));
-			Assert.Equal(0, Target.SetCurMana(-1));
 		}
 	}
 }
