@@ -75,8 +75,9 @@ Public Class MainWindow
             If Skills.IsSkillEnabled(SkillNumber) AndAlso Skills.GetSkillObject(SkillNumber).CanUse Then
                 Dim OldBase As Integer = PlayerItem.GetBaseSkill(SkillNumber)
                 PlayerItem.TestSkill(SkillNumber, 0, 0)
-                If PlayerItem.GetBaseSkill(SkillNumber) <> OldBase Then ListBox_Activity.Items.Insert(0, "Tick " & ServerLoop_TickCount & ": " & _
-                    PlayerItem.Name & " " & Skills.GetSkillObject(SkillNumber).Name & " " & OldBase & " -> " & PlayerItem.GetBaseSkill(SkillNumber))
+                Dim NewBase As Integer = PlayerItem.GetBaseSkill(SkillNumber)
+                If NewBase <> OldBase Then ListBox_Activity.Items.Insert(0, "Tick " & ServerLoop_TickCount & ": " & _
+                    PlayerItem.Name & " " & Skills.GetSkillObject(SkillNumber).Name & " " & OldBase & " -> " & NewBase)
             End If
         Next
     End Sub
