@@ -109,90 +109,90 @@ Public Class MainWindow
         Dim Line16 As String = Nothing
         ' The file is opened before anything is cleared, so a missing file leaves the current
         ' lists as they were.
-        Dim FileReader As New IO.StreamReader(TextBox_SkillsFile.Text, False)
+        Using FileReader As New IO.StreamReader(TextBox_SkillsFile.Text, False)
 
-        Label_FileVersion.Content = Nothing
-        Label_StatCurve.Content = Nothing
-        Label_SkillCurve.Content = Nothing
-        Label_SkillCount.Content = Nothing
+            Label_FileVersion.Content = Nothing
+            Label_StatCurve.Content = Nothing
+            Label_SkillCurve.Content = Nothing
+            Label_SkillCount.Content = Nothing
 
-        ListView_Skills.SelectedItems.Clear()
-        ListView_Skills.Items.Clear()
-        ListView_TestSkills.SelectedItems.Clear()
-        ListView_TestSkills.Items.Clear()
-        Skills.Clear()
+            ListView_Skills.SelectedItems.Clear()
+            ListView_Skills.Items.Clear()
+            ListView_TestSkills.SelectedItems.Clear()
+            ListView_TestSkills.Items.Clear()
+            Skills.Clear()
 
-        Dim Line0 As String = FileReader.ReadLine
-        Dim Line1 As String = FileReader.ReadLine
-        Dim Line2 As String = FileReader.ReadLine
-        Dim FileVersion As Integer = ExtractData(Line0, "version")
-        If FileVersion < 0 OrElse FileVersion > 1 Then Throw New Exception("Version " & FileVersion & " not supported!")
-        Dim StatCurve As Integer = ExtractData(Line1, "StatCurve")
-        Dim SkillCurve As Integer = ExtractData(Line2, "SkillCurve")
-        InitStatCurve(StatCurve)
-        InitSkillCurve(SkillCurve)
+            Dim Line0 As String = FileReader.ReadLine
+            Dim Line1 As String = FileReader.ReadLine
+            Dim Line2 As String = FileReader.ReadLine
+            Dim FileVersion As Integer = ExtractData(Line0, "version")
+            If FileVersion < 0 OrElse FileVersion > 1 Then Throw New Exception("Version " & FileVersion & " not supported!")
+            Dim StatCurve As Integer = ExtractData(Line1, "StatCurve")
+            Dim SkillCurve As Integer = ExtractData(Line2, "SkillCurve")
+            InitStatCurve(StatCurve)
+            InitSkillCurve(SkillCurve)
 
-        Do Until FileReader.EndOfStream
-            Dim IDLine As String = FileReader.ReadLine
-            If IDLine <> "################################" AndAlso _
-           IDLine <> "#################################" Then Throw New Exception("Invalid comment line: '" & IDLine & "'!")
-            ' The read order defines the record layout, and the variable numbers do not follow it.
-            ' The layout is Skill, Strength, Dexterity, Intelligence, StrReq, DexReq, IntReq,
-            ' AdvRate, StatAdvRate, SkillStat, CanUse, SkillWeight, SkillScript, then Version only
-            ' in version 1 files.
-            Dim Line3 As String = FileReader.ReadLine
-            Dim Line7 As String = FileReader.ReadLine
-            Dim Line4 As String = FileReader.ReadLine
-            Dim Line5 As String = FileReader.ReadLine
-            Dim Line8 As String = FileReader.ReadLine
-            Dim Line6 As String = FileReader.ReadLine
-            Dim Line9 As String = FileReader.ReadLine
-            Dim Line10 As String = FileReader.ReadLine
-            Dim Line15 As String = FileReader.ReadLine
-            Dim Line14 As String = FileReader.ReadLine
-            Dim Line12 As String = FileReader.ReadLine
-            Dim Line11 As String = FileReader.ReadLine
-            Dim Line13 As String = FileReader.ReadLine
-            If FileVersion >= 1 Then Line16 = FileReader.ReadLine
+            Do Until FileReader.EndOfStream
+                Dim IDLine As String = FileReader.ReadLine
+                If IDLine <> "################################" AndAlso _
+               IDLine <> "#################################" Then Throw New Exception("Invalid comment line: '" & IDLine & "'!")
+                ' The read order defines the record layout, and the variable numbers do not follow it.
+                ' The layout is Skill, Strength, Dexterity, Intelligence, StrReq, DexReq, IntReq,
+                ' AdvRate, StatAdvRate, SkillStat, CanUse, SkillWeight, SkillScript, then Version only
+                ' in version 1 files.
+                Dim Line3 As String = FileReader.ReadLine
+                Dim Line7 As String = FileReader.ReadLine
+                Dim Line4 As String = FileReader.ReadLine
+                Dim Line5 As String = FileReader.ReadLine
+                Dim Line8 As String = FileReader.ReadLine
+                Dim Line6 As String = FileReader.ReadLine
+                Dim Line9 As String = FileReader.ReadLine
+                Dim Line10 As String = FileReader.ReadLine
+                Dim Line15 As String = FileReader.ReadLine
+                Dim Line14 As String = FileReader.ReadLine
+                Dim Line12 As String = FileReader.ReadLine
+                Dim Line11 As String = FileReader.ReadLine
+                Dim Line13 As String = FileReader.ReadLine
+                If FileVersion >= 1 Then Line16 = FileReader.ReadLine
 
-            Dim SkillName As String = ExtractData(Line3, "Skill")
-            Dim Strength As Integer = ExtractData(Line7, "Strength")
-            Dim Dexterity As Integer = ExtractData(Line4, "Dexterity")
-            Dim Intelligence As Integer = ExtractData(Line5, "Intelligence")
-            Dim StrReq As Integer = ExtractData(Line8, "StrReq")
-            Dim DexReq As Integer = ExtractData(Line6, "DexReq")
-            Dim IntReq As Integer = ExtractData(Line9, "IntReq")
-            Dim AdvRateStr As String = ExtractData(Line10, "AdvRate")
-            Dim StatAdvRate As Integer = ExtractData(Line15, "StatAdvRate")
-            ' This needs exactly three values split by single spaces, such as "10 20 30". A double
-            ' space yields an empty part and fails the count.
-            Dim AdvRate() As String = AdvRateStr.Split(CChar(" "))
-            If AdvRate.Count <> 3 Then Throw New Exception("AdvRate (" & AdvRateStr & ") is invalid!")
-            Dim SkillStat As Integer = ExtractData(Line14, "SkillStat")
-            Dim CanUse As String = ExtractData(Line12, "CanUse")
-            Dim SkillWeight As Integer = ExtractData(Line11, "SkillWeight")
-            Dim Script As String = ExtractData(Line13, "SkillScript")
-            Dim Version As Integer = 0
-            If FileVersion >= 1 Then Version = ExtractData(Line16, "Version")
+                Dim SkillName As String = ExtractData(Line3, "Skill")
+                Dim Strength As Integer = ExtractData(Line7, "Strength")
+                Dim Dexterity As Integer = ExtractData(Line4, "Dexterity")
+                Dim Intelligence As Integer = ExtractData(Line5, "Intelligence")
+                Dim StrReq As Integer = ExtractData(Line8, "StrReq")
+                Dim DexReq As Integer = ExtractData(Line6, "DexReq")
+                Dim IntReq As Integer = ExtractData(Line9, "IntReq")
+                Dim AdvRateStr As String = ExtractData(Line10, "AdvRate")
+                Dim StatAdvRate As Integer = ExtractData(Line15, "StatAdvRate")
+                ' This needs exactly three values split by single spaces, such as "10 20 30". A double
+                ' space yields an empty part and fails the count.
+                Dim AdvRate() As String = AdvRateStr.Split(CChar(" "))
+                If AdvRate.Count <> 3 Then Throw New Exception("AdvRate (" & AdvRateStr & ") is invalid!")
+                Dim SkillStat As Integer = ExtractData(Line14, "SkillStat")
+                Dim CanUse As String = ExtractData(Line12, "CanUse")
+                Dim SkillWeight As Integer = ExtractData(Line11, "SkillWeight")
+                Dim Script As String = ExtractData(Line13, "SkillScript")
+                Dim Version As Integer = 0
+                If FileVersion >= 1 Then Version = ExtractData(Line16, "Version")
 
-            ' CanUse is false only when its value starts with "f" or "F", and anything else means
-            ' true.
-            Dim Skill As New SkillTest With {.Name = SkillName, .Strength = Strength, .Dexterity = Dexterity, .Intelligence = Intelligence, _
-                .StrReq = StrReq, .DexReq = DexReq, .IntReq = IntReq, .AdvRateA = CInt(AdvRate(0)), _
-                .AdvRateB = CInt(AdvRate(1)), .AdvRateC = CInt(AdvRate(2)), .SkillStat = SkillStat, .CanUse = Not (CanUse(0) = "f"c OrElse CanUse(0) = "F"), _
-                .SkillWeight = SkillWeight, .Script = Script, .Version = Version}
-            ' A non-numeric test base gives 0.
-            Integer.TryParse(TextBox_TestBaseSkill.Text, Skill.Base)
-            Skills.AddSkill(Skill)
-            ListView_Skills.Items.Add(Skill)
-            ListView_TestSkills.Items.Add(Skill)
-        Loop
-        FileReader.Close()
+                ' CanUse is false only when its value starts with "f" or "F", and anything else means
+                ' true.
+                Dim Skill As New SkillTest With {.Name = SkillName, .Strength = Strength, .Dexterity = Dexterity, .Intelligence = Intelligence, _
+                    .StrReq = StrReq, .DexReq = DexReq, .IntReq = IntReq, .AdvRateA = CInt(AdvRate(0)), _
+                    .AdvRateB = CInt(AdvRate(1)), .AdvRateC = CInt(AdvRate(2)), .SkillStat = SkillStat, .CanUse = Not (CanUse(0) = "f"c OrElse CanUse(0) = "F"), _
+                    .SkillWeight = SkillWeight, .Script = Script, .Version = Version}
+                ' A non-numeric test base gives 0.
+                Integer.TryParse(TextBox_TestBaseSkill.Text, Skill.Base)
+                Skills.AddSkill(Skill)
+                ListView_Skills.Items.Add(Skill)
+                ListView_TestSkills.Items.Add(Skill)
+            Loop
 
-        Label_FileVersion.Content = FileVersion
-        Label_StatCurve.Content = StatCurve
-        Label_SkillCurve.Content = SkillCurve
-        Label_SkillCount.Content = Skills.Count
+            Label_FileVersion.Content = FileVersion
+            Label_StatCurve.Content = StatCurve
+            Label_SkillCurve.Content = SkillCurve
+            Label_SkillCount.Content = Skills.Count
+        End Using
     End Sub
 
     Public Sub LoadNames()

@@ -587,7 +587,7 @@ namespace SkillSystem
 
 			Chance = Chance * (Int32)TotalGain / 1000;
 			SkillGain = Chance / 1000;
-			if ((Chance / 1000) > (Random(1000))) { SkillGain = SkillGain + 1; }
+			if ((Chance % 1000) > (Random(1000))) { SkillGain = SkillGain + 1; }
 
 			if (SkillGain > 0) {
 				SkillUnused = Global.Skills.GetSkillObject(SkillNumber);

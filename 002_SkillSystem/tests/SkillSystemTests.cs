@@ -93,10 +93,20 @@ namespace SkillSystem.Tests
 		public void TestAndLearnSkillLearnsAlwaysUnlessSuccessIsCertain()
 		{
 			Player User = new Player();
-			// Success chance 500: the gain is 500 * 4000 / 1000 / 1000 = 2 (3 at 2 in 1000).
+			// Success chance 500: the gain is 500 * 4000 / 1000 = 2000 thousandths, so 2 points.
 			User.TestAndLearnSkill(0, 0, 100, true, 100, 1);
-			Assert.InRange(User.GetBaseSkill(0), 2, 3);
+			Assert.Equal(2, User.GetBaseSkill(0));
 			Assert.Equal(1, Global.Skills.GetSkillObject(0).Usage);
+
+			// Success chance 4 * 100 / 1 + 500 = 900: 100 * 4000 / 1000 = 400 thousandths give a
+			// point 400 times in 1000.
+			Int32 Learned = 0;
+			for (Int32 i = 0; i < 100; i++) {
+				Player Learner = new Player();
+				Learner.TestAndLearnSkill(0, -4, 1, true, 100, 1);
+				Learned += Learner.GetBaseSkill(0);
+			}
+			Assert.InRange(Learned, 1, 99);
 
 			// Success chance (0 + 5) * 100 / 1 + 500 = 1000 leaves nothing to learn.
 			Player Master = new Player();
