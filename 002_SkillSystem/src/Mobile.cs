@@ -28,8 +28,7 @@ namespace SkillSystem
 		// This returns a random number from 0 to Max - 1.
 		private static int Random(int Max)
 		{
-			int RandomNumber = Randomizer.Next(Max);
-			return RandomNumber;
+			return Randomizer.Next(Max);
 		}
 
 		public string Name
@@ -173,22 +172,19 @@ namespace SkillSystem
 
 		public Int32 GetCurHP()
 		{
-			Int32 CurrentHP = CurHP;
-			return CurrentHP;
+			return CurHP;
 		}
 
 
 		public Int32 GetCurFatigue()
 		{
-			Int32 CurrentFatigue = CurFatigue;
-			return (CurrentFatigue);
+			return CurFatigue;
 		}
 
 
 		public Int32 GetCurMana()
 		{
-			int CurrentMana = CurMana;
-			return CurrentMana;
+			return CurMana;
 		}
 
 
@@ -284,8 +280,7 @@ namespace SkillSystem
 		public Int16 ModifyRealStat(Int32 StatIndex, Int16 RealStatModifier)
 		{
 			Int32 StatValue = GetRealStat(StatIndex);
-			Int16 FinalStatDiff = (Int16)(SetRealStat(StatIndex, (Int16)(StatValue + RealStatModifier)) - StatValue);
-			return FinalStatDiff;
+			return (Int16)(SetRealStat(StatIndex, (Int16)(StatValue + RealStatModifier)) - StatValue);
 		}
 
 
@@ -314,8 +309,7 @@ namespace SkillSystem
 		public Int16 ModifyStatMod(Int32 StatIndex, Int16 StatModModifier)
 		{
 			Int32 StatModValue = GetStatMod(StatIndex);
-			Int16 FinalStatModDiff = (Int16)(SetStatMod(StatIndex, (Int16)(StatModValue + StatModModifier)) - StatModValue);
-			return FinalStatModDiff;
+			return (Int16)(SetStatMod(StatIndex, (Int16)(StatModValue + StatModModifier)) - StatModValue);
 		}
 
 
@@ -344,31 +338,26 @@ namespace SkillSystem
 		public Int32 ModifyMaxHP(Int32 ModifierMaxHP)
 		{
 			Int32 PreviousMaxHP = GetMaxHP();
-			Int32 FinalMaxHPDiff = SetMaxHP(GetMaxHP() + ModifierMaxHP) - PreviousMaxHP;
-			return FinalMaxHPDiff;
+			return SetMaxHP(GetMaxHP() + ModifierMaxHP) - PreviousMaxHP;
 		}
 
 
 		public Int32 ModifyMaxFatigue(Int32 ModifierMaxFatigue)
 		{
 			Int32 PreviousMaxFatigue = GetMaxFatigue();
-			Int32 FinalMaxFatigueDiff = SetMaxFatigue(GetMaxFatigue() + ModifierMaxFatigue) - PreviousMaxFatigue;
-			return FinalMaxFatigueDiff;
+			return SetMaxFatigue(GetMaxFatigue() + ModifierMaxFatigue) - PreviousMaxFatigue;
 		}
 
 
 		public Int32 ModifyMaxMana(Int32 ModifierMaxMana)
 		{
 			Int32 PreviousMaxMana = GetMaxMana();
-			Int32 FinalMaxManaDiff = SetMaxMana(GetMaxMana() + ModifierMaxMana) - PreviousMaxMana;
-			return FinalMaxManaDiff;
+			return SetMaxMana(GetMaxMana() + ModifierMaxMana) - PreviousMaxMana;
 		}
 
 
 		public Int32 ModifySkillMod(sbyte SkillNumber, Int32 SkillModModifier)
 		{
-			int ModifierMax;
-
 			if (!Global.Skills.IsSkillEnabled(SkillNumber)) {
 				return 0;
 			}
@@ -377,8 +366,7 @@ namespace SkillSystem
 			int NewSkillModValue = PreviousSkillModValue + SkillModModifier;
 			SkillMod[SkillNumber] = (Int16)NewSkillModValue;
 			Global.Skills.SendSkillChangePacket(this, SkillNumber);
-			ModifierMax = NewSkillModValue - PreviousSkillModValue;
-			return ModifierMax;
+			return NewSkillModValue - PreviousSkillModValue;
 		}
 
 
@@ -386,7 +374,6 @@ namespace SkillSystem
 		{
 			int NewSkillLevel;
 			uint CurrentSkillLevel;
-			int SkillGainValue;
 
 			if (!Global.Skills.IsSkillEnabled(SkillNumber)) {
 				return 0;
@@ -398,8 +385,7 @@ namespace SkillSystem
 			if (NewSkillLevel > 65535) { NewSkillLevel = 65535; }
 			SkillLevel[SkillNumber] = (ushort)NewSkillLevel;
 			Global.Skills.SendSkillChangePacket(this, SkillNumber);
-			SkillGainValue = NewSkillLevel - (int)CurrentSkillLevel;
-			return SkillGainValue;
+			return NewSkillLevel - (int)CurrentSkillLevel;
 		}
 
 
@@ -454,15 +440,13 @@ namespace SkillSystem
 				return 0;
 			}
 
-			int SkillLevelValue = (int)SkillLevel[SkillNumber];
-			return SkillLevelValue;
+			return SkillLevel[SkillNumber];
 		}
 
 
 		public Int32 GetSkillLevelReal(sbyte SkillNumber, Int32 Ignored_UseBaseSkillOrModdedBase)
 		{
-			Skill SkillObject = null;
-			SkillObject = Global.Skills.GetSkillObject(SkillNumber);
+			Skill SkillObject = Global.Skills.GetSkillObject(SkillNumber);
 			Int32 BaseSkill;
 			if (Ignored_UseBaseSkillOrModdedBase != 0) {
 				BaseSkill = GetBaseSkill(SkillNumber);
@@ -472,22 +456,19 @@ namespace SkillSystem
 			int StatAffectingSkillGain = (ushort)Str * SkillObject.Strength + (ushort)Dex * SkillObject.Dexterity + (ushort)Int * SkillObject.Intelligence;
 			StatAffectingSkillGain = (100 - SkillObject.SkillStat) * StatAffectingSkillGain / 1000;
 			int FinalSkillModBonus = (int)((uint)((1000 - StatAffectingSkillGain) * GetModdedBaseSkill(SkillNumber)) / 1000u);
-			int FinalSkillModBonusAdditionOrJustAnAdd = FinalSkillModBonus + StatAffectingSkillGain;
-			return FinalSkillModBonusAdditionOrJustAnAdd;
+			return FinalSkillModBonus + StatAffectingSkillGain;
 		}
 
 
 		public Int32 GetSkillLevelReal_UseIgnoredBaseSkill(sbyte SkillNumber)
 		{
-			Int32 BaseSkill = GetSkillLevelReal(SkillNumber, 1);
-			return BaseSkill;
+			return GetSkillLevelReal(SkillNumber, 1);
 		}
 
 
 		public Int32 GetSkillSuccessChance(sbyte SkillNumber, Int32 Diff, Int32 Focus)
 		{
-			Int32 SkillSuccessChance = (GetSkillLevelReal(SkillNumber, 0) - Diff) * 100 / Focus + 500;
-			return SkillSuccessChance;
+			return (GetSkillLevelReal(SkillNumber, 0) - Diff) * 100 / Focus + 500;
 		}
 
 
@@ -495,9 +476,6 @@ namespace SkillSystem
 		{
 			Int32 FinalInverseDifficulty;
 			Int32 GainFactor;
-
-			FinalInverseDifficulty = 0;
-			Skill SkillObject = null;
 
 			if (!Global.Skills.IsSkillEnabled(SkillNumber)) {
 				return 0;
@@ -510,8 +488,6 @@ namespace SkillSystem
 
 				Global.Skills.RegisterSkillUsage(SkillNumber);
 			}
-
-			SkillObject = Global.Skills.GetSkillObject(SkillNumber);
 
 			FinalInverseDifficulty = GetSkillLevelReal(SkillNumber, 0) - Random(1000);
 			if (FinalInverseDifficulty < 0)
@@ -534,7 +510,7 @@ namespace SkillSystem
 				return 0;
 			}
 
-			SkillSuccessChance = GetSkillSuccessChance((sbyte)SkillNumber, Diff, Focus);
+			SkillSuccessChance = GetSkillSuccessChance(SkillNumber, Diff, Focus);
 
 			if (ChanceModifier == 1) {
 				Tasks[SkillNumber] = (Int32)Global.ServerLoop_TickCount;
@@ -543,7 +519,7 @@ namespace SkillSystem
 					Global.Skills.RegisterSkillUsage(SkillNumber);
 				}
 
-				GainStatBySkill(SkillNumber, (Int32)((uint)(Global.Skills.GetSkillAdvRate(SkillNumber, GetBaseSkill((sbyte)SkillNumber)) * AdvRatePercentage) / 10000u), 1);
+				GainStatBySkill(SkillNumber, (Int32)((uint)(Global.Skills.GetSkillAdvRate(SkillNumber, GetBaseSkill(SkillNumber)) * AdvRatePercentage) / 10000u), 1);
 			}
 
 			FinalInverseDifficulty = SkillSuccessChance / ChanceModifier - Random(1000);
@@ -573,7 +549,6 @@ namespace SkillSystem
 		private void LearnSkillInternal(sbyte SkillNumber, Int32 Chance, Int32 AdvRatePercentage)
 		{
 			Int32 SkillGain;
-			Skill SkillUnused = null;
 
 			if (Chance <= 0) { return; }
 			if (Chance > 1000) { Chance = 1000; }
@@ -585,15 +560,14 @@ namespace SkillSystem
 
 			GetDisplayDebugInfoFlag(SkillNumber);
 
-			Chance = Chance * (Int32)TotalGain / 1000;
+			Chance = Chance * TotalGain / 1000;
 			SkillGain = Chance / 1000;
 			if ((Chance % 1000) > (Random(1000))) { SkillGain = SkillGain + 1; }
 
 			if (SkillGain > 0) {
-				SkillUnused = Global.Skills.GetSkillObject(SkillNumber);
 				if (GetBaseSkill(SkillNumber) + SkillGain > 1000)
 					SkillGain = 1000 - GetBaseSkill(SkillNumber);
-				Int32 JunkVar = GainSkill(SkillNumber, SkillGain);
+				GainSkill(SkillNumber, SkillGain);
 				Global.Skills.SendSkillChangePacket(this, SkillNumber);
 			}
 		}
@@ -668,8 +642,7 @@ namespace SkillSystem
 		private Int32 CalculateSomething(Int32 MaximumStatGain, Int32 StatOfSkill, Int32 StatReqOfSkill, Int32 AttrMod, Int32 RealStat)
 		{
 			if (MaximumStatGain > 0) { RealStat = 100 - RealStat; }
-			Int32 StatEffectOnSkillValue = RealStat * StatOfSkill * AttrMod / 1000;
-			return StatEffectOnSkillValue;
+			return RealStat * StatOfSkill * AttrMod / 1000;
 		}
 
 
