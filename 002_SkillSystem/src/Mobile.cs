@@ -382,7 +382,7 @@ namespace SkillSystem
 			CurrentSkillLevel = SkillLevel[SkillNumber];
 			NewSkillLevel = (int)CurrentSkillLevel + SkillGain;
 			if (NewSkillLevel < 0) { NewSkillLevel = 0; }
-			if (NewSkillLevel > 65535) { NewSkillLevel = 65535; }
+			if (NewSkillLevel > UInt16.MaxValue) { NewSkillLevel = UInt16.MaxValue; }
 			SkillLevel[SkillNumber] = (ushort)NewSkillLevel;
 			Global.Skills.SendSkillChangePacket(this, SkillNumber);
 			return NewSkillLevel - (int)CurrentSkillLevel;
@@ -590,11 +590,11 @@ namespace SkillSystem
 				if (TimeDiff >= 900) {
 					TaskPercentages[SkillNumber] = 0;
 				} else {
-					Int32 ChanceModifierOfSomeKind = (Int32)(TimeDiff / 15d * 100d);
-					if (ChanceModifierOfSomeKind >= TaskPercentages[SkillNumber]) {
+					Int32 TaskDecay = (Int32)(TimeDiff / 15d * 100d);
+					if (TaskDecay >= TaskPercentages[SkillNumber]) {
 						TaskPercentages[SkillNumber] = 0;
 					} else {
-						TaskPercentages[SkillNumber] = (Byte)(TaskPercentages[SkillNumber] - ChanceModifierOfSomeKind);
+						TaskPercentages[SkillNumber] = (Byte)(TaskPercentages[SkillNumber] - TaskDecay);
 					}
 				}
 			}
@@ -611,11 +611,11 @@ namespace SkillSystem
 				return;
 			}
 
-			Int32 SkillGainChanceOrSomethingLikeThat = (1000 - GetSkillLevelReal_UseIgnoredBaseSkill(SkillNumber)) * GainFactor / 100;
+			Int32 LearnChance = (1000 - GetSkillLevelReal_UseIgnoredBaseSkill(SkillNumber)) * GainFactor / 100;
 
 			GetDisplayDebugInfoFlag(SkillNumber);
 
-			LearnSkillInternal(SkillNumber, SkillGainChanceOrSomethingLikeThat, 100);
+			LearnSkillInternal(SkillNumber, LearnChance, 100);
 
 			if (IsUsingSkill) {
 				GainStatBySkill(SkillNumber, GainFactor / 2, 1);
@@ -631,7 +631,7 @@ namespace SkillSystem
 			Int32[] StatOfSkill = { SkillObject.Strength, SkillObject.Dexterity, SkillObject.Intelligence };
 			Int32[] StatReqOfSkill = { SkillObject.StrReq, SkillObject.DexReq, SkillObject.IntReq };
 			for (Int32 StatIndex = 0; StatIndex < 3 && Str + Dex + Int < Global.StatCurve; StatIndex++) {
-				Int32 Chance = CalculateSomething(MaximumStatGain, StatOfSkill[StatIndex], StatReqOfSkill[StatIndex], AttrMod, GetRealStat(StatIndex));
+				Int32 Chance = GetStatGainChance(MaximumStatGain, StatOfSkill[StatIndex], StatReqOfSkill[StatIndex], AttrMod, GetRealStat(StatIndex));
 				if (Chance > Random(1000)) {
 					ModifyRealStat(StatIndex, (Int16)MaximumStatGain);
 				}
@@ -639,7 +639,7 @@ namespace SkillSystem
 		}
 
 
-		private Int32 CalculateSomething(Int32 MaximumStatGain, Int32 StatOfSkill, Int32 StatReqOfSkill, Int32 AttrMod, Int32 RealStat)
+		private Int32 GetStatGainChance(Int32 MaximumStatGain, Int32 StatOfSkill, Int32 StatReqOfSkill, Int32 AttrMod, Int32 RealStat)
 		{
 			if (MaximumStatGain > 0) { RealStat = 100 - RealStat; }
 			return RealStat * StatOfSkill * AttrMod / 1000;
