@@ -136,42 +136,42 @@ Public Class MainWindow
                 Dim IDLine As String = FileReader.ReadLine
                 If IDLine <> "################################" AndAlso _
                IDLine <> "#################################" Then Throw New Exception("Invalid comment line: '" & IDLine & "'!")
-                ' The read order defines the record layout, and the variable numbers do not follow it.
+                ' The read order defines the record layout.
                 ' The layout is Skill, Strength, Dexterity, Intelligence, StrReq, DexReq, IntReq,
                 ' AdvRate, StatAdvRate, SkillStat, CanUse, SkillWeight, SkillScript, then Version only
                 ' in version 1 files.
                 Dim Line3 As String = FileReader.ReadLine
-                Dim Line7 As String = FileReader.ReadLine
                 Dim Line4 As String = FileReader.ReadLine
                 Dim Line5 As String = FileReader.ReadLine
-                Dim Line8 As String = FileReader.ReadLine
                 Dim Line6 As String = FileReader.ReadLine
+                Dim Line7 As String = FileReader.ReadLine
+                Dim Line8 As String = FileReader.ReadLine
                 Dim Line9 As String = FileReader.ReadLine
                 Dim Line10 As String = FileReader.ReadLine
-                Dim Line15 As String = FileReader.ReadLine
-                Dim Line14 As String = FileReader.ReadLine
-                Dim Line12 As String = FileReader.ReadLine
                 Dim Line11 As String = FileReader.ReadLine
+                Dim Line12 As String = FileReader.ReadLine
                 Dim Line13 As String = FileReader.ReadLine
+                Dim Line14 As String = FileReader.ReadLine
+                Dim Line15 As String = FileReader.ReadLine
                 If FileVersion >= 1 Then Line16 = FileReader.ReadLine
 
                 Dim SkillName As String = ExtractData(Line3, "Skill")
-                Dim Strength As Integer = ExtractData(Line7, "Strength")
-                Dim Dexterity As Integer = ExtractData(Line4, "Dexterity")
-                Dim Intelligence As Integer = ExtractData(Line5, "Intelligence")
-                Dim StrReq As Integer = ExtractData(Line8, "StrReq")
-                Dim DexReq As Integer = ExtractData(Line6, "DexReq")
+                Dim Strength As Integer = ExtractData(Line4, "Strength")
+                Dim Dexterity As Integer = ExtractData(Line5, "Dexterity")
+                Dim Intelligence As Integer = ExtractData(Line6, "Intelligence")
+                Dim StrReq As Integer = ExtractData(Line7, "StrReq")
+                Dim DexReq As Integer = ExtractData(Line8, "DexReq")
                 Dim IntReq As Integer = ExtractData(Line9, "IntReq")
                 Dim AdvRateStr As String = ExtractData(Line10, "AdvRate")
-                Dim StatAdvRate As Integer = ExtractData(Line15, "StatAdvRate")
+                Dim StatAdvRate As Integer = ExtractData(Line11, "StatAdvRate")
                 ' This needs exactly three values split by single spaces, such as "10 20 30". A double
                 ' space yields an empty part and fails the count.
-                Dim AdvRate() As String = AdvRateStr.Split(CChar(" "))
+                Dim AdvRate() As String = AdvRateStr.Split(" "c)
                 If AdvRate.Count <> 3 Then Throw New Exception("AdvRate (" & AdvRateStr & ") is invalid!")
-                Dim SkillStat As Integer = ExtractData(Line14, "SkillStat")
-                Dim CanUse As String = ExtractData(Line12, "CanUse")
-                Dim SkillWeight As Integer = ExtractData(Line11, "SkillWeight")
-                Dim Script As String = ExtractData(Line13, "SkillScript")
+                Dim SkillStat As Integer = ExtractData(Line12, "SkillStat")
+                Dim CanUse As String = ExtractData(Line13, "CanUse")
+                Dim SkillWeight As Integer = ExtractData(Line14, "SkillWeight")
+                Dim Script As String = ExtractData(Line15, "SkillScript")
                 Dim Version As Integer = 0
                 If FileVersion >= 1 Then Version = ExtractData(Line16, "Version")
 
